@@ -258,7 +258,7 @@ Module Events
             .szDescription = "Sets the amplitude for the left channel (and the lower modulation RATE) according to the linked Modulation Depth. For acoustic simulation, the level is set in digital units, usually between 0 and 127. You find a dB FS <=> L_dig calculator in the 'Stimulus Calculator'."
             .szUnit = "cu/L_dig"
             .Flags = VariableFlags.vfNumeric Or VariableFlags.vfPositive Or VariableFlags.vfLinkSet3
-            .szDefault = "64"
+            .szDefault = "64;64;64;64;64"
         End With
 
         With gvarExp(11)
@@ -266,7 +266,7 @@ Module Events
             .szDescription = "Sets the amplitude for the right channel (and the lower modulation RATE) according to the linked Modulation Depth. For acoustic simulation, the level is set in digital units, usually between 0 and 127. You find a dB FS <=> L_dig calculator in the 'Stimulus Calculator'."
             .szUnit = "cu/L_dig"
             .Flags = VariableFlags.vfNumeric Or VariableFlags.vfPositive Or VariableFlags.vfLinkSet3
-            .szDefault = "64"
+            .szDefault = "64;64;64;64;64"
         End With
 
         With gvarExp(12)
@@ -274,15 +274,15 @@ Module Events
             .szDescription = "Sets the amplitude for the left channel and the higher modulation RATE according to the linked Modulation Depth. For acoustic simulation, the level is set in digital units, usually between 0 and 127. You find a dB FS <=> L_dig calculator in the 'Stimulus Calculator'."
             .szUnit = "cu/L_dig"
             .Flags = VariableFlags.vfNumeric Or VariableFlags.vfPositive Or VariableFlags.vfLink Or VariableFlags.vfLinkSet3
-            .szDefault = "64"
+            .szDefault = "64;64;64;64;64"
         End With
 
         With gvarExp(13)
-            .szName = "Lower Amplitude Right"""
+            .szName = "Lower Amplitude Right"
             .szDescription = "Sets the amplitude for the right channel and the higher modulation RATE according to the linked Modulation Depth. For acoustic simulation, the level is set in digital units, usually between 0 and 127. You find a dB FS <=> L_dig calculator in the 'Stimulus Calculator'."
             .szUnit = "cu/L_dig"
             .Flags = VariableFlags.vfNumeric Or VariableFlags.vfPositive Or VariableFlags.vfLink Or VariableFlags.vfLinkSet3
-            .szDefault = "64"
+            .szDefault = "64;64;64;64;64"
         End With
 
         With gvarExp(14)

@@ -805,8 +805,7 @@ SummaryError:
         Dim Titem(0) As Item
         Dim i, j As Integer
 
-        ' Only types 0 and 1 are sorted here. Experiment type 2 matches neither case, so its rows
-        ' stay in the order their groups were first seen.
+        ' Type 0 has its own ordering; types 1 and 2 share one.
         Select Case INISettings.glExpType
             Case 0
 
@@ -878,7 +877,7 @@ SummaryError:
 
             ' Same ordering as type 0, with the lower pulse period inserted right after the upper
             ' one. The two SIPI factors are compared last.
-            Case 1
+            Case 1, 2
                 For i = 0 To UBound(ItemArr) - 1
                     For j = (i + 1) To UBound(ItemArr)
                         If ItemArr(i).sBasePP = ItemArr(j).sBasePP Then
