@@ -14,7 +14,7 @@ Public Class frmExp
     Friend pnlMarks As New FlowLayoutPanel With {.Dock = DockStyle.Top, .Height = 70}
     Friend pnlButtons As New FlowLayoutPanel With {.Dock = DockStyle.Top, .Height = 90}
     Friend lblFeedback As New Label With {.Dock = DockStyle.Top, .Height = 80, .TextAlign = ContentAlignment.MiddleCenter, .Font = New Font(FontFamily.GenericSansSerif, 18)}
-    Friend WithEvents cmdStart As New Button With {.Dock = DockStyle.Top, .Height = 50, .Font = New Font(FontFamily.GenericSansSerif, 14)}
+    Friend WithEvents cmdStart As New Button With {.Dock = DockStyle.Top, .Visible = False, .Height = 50, .Font = New Font(FontFamily.GenericSansSerif, 14)}
     Friend prgProgress As New ProgressBar With {.Dock = DockStyle.Bottom}
     Friend lblProgress As New Label With {.Dock = DockStyle.Bottom}
     Friend cmdResponse() As Button = {}

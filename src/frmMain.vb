@@ -105,9 +105,10 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuStimulateSelected_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Dim lRow As Integer = mItemList.ItemIndex
         Dim lTO As Integer
         gblnCancel = False
-        ShowError(ExpSuite.Events.OnStimulateSelected(mItemList.ItemIndex, lTO, "", ""))
+        ShowError(ExpSuite.Events.OnStimulateSelected(lRow, lTO, "", ""))
     End Sub
 
     Private Sub mnuCreateAllStimuli_Click(ByVal sender As Object, ByVal e As EventArgs)
@@ -121,8 +122,9 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuStartExperiment_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Dim lRow As Integer = mItemList.ItemIndex
         gblnCancel = False
-        ShowError(ExpSuite.Events.OnStartExperiment(mItemList.ItemIndex))
+        ShowError(ExpSuite.Events.OnStartExperiment(lRow))
     End Sub
 
 End Class

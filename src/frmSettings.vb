@@ -15,6 +15,7 @@ Public Class frmSettings
     Friend WithEvents grdValues As New DataGridView With {.Dock = DockStyle.Fill, .AllowUserToAddRows = False, .RowHeadersVisible = False,
         .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
     Friend WithEvents cmdOK As New Button With {.Text = "OK", .Dock = DockStyle.Bottom}
+    Friend cmdCancel As New Button With {.Text = "Cancel", .Dock = DockStyle.Bottom, .DialogResult = DialogResult.Cancel}
 
     Public Sub New()
         Text = "Settings"
@@ -25,8 +26,8 @@ Public Class frmSettings
         grdValues.Columns(0).ReadOnly = True
         grdValues.Columns(2).ReadOnly = True
         Controls.AddRange({grdValues, cmbOutput, New Label With {.Text = "Output", .Dock = DockStyle.Top},
-                           cmbExpType, New Label With {.Text = "Experiment type", .Dock = DockStyle.Top}, cmdOK})
-        AcceptButton = cmdOK
+                           cmbExpType, New Label With {.Text = "Experiment type", .Dock = DockStyle.Top}, cmdOK, cmdCancel})
+        CancelButton = cmdCancel
     End Sub
 
     Public Sub SetOnSetCallback(ByVal cb As Action)

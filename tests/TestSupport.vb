@@ -1,45 +1,68 @@
-' Shared set-up of the tests: the program's start sequence on a fresh INI file, and the closing
-' of the message boxes that a job shows.
+' Shared set-up of the tests: the program's start sequence on an INI file, and the closing of
+' the message boxes that a job shows.
 Imports System.Reflection
-Imports System.Windows.Forms
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Module TestSupport
 
-    ''' <summary>Runs the start sequence of the program (as Sub Main does, without the message
-    ''' loop) on an INI file with the given lines, in a fresh folder.</summary>
-    Public Function StartProgram(ParamArray szIniLines() As String) As String
+    ''' <summary>Writes an INI file with short stimuli and trials plus the given lines, in a fresh folder.</summary>
+    Public Function NewIni(ParamArray szLines() As String) As String
         Dim szDir As String = Path.Combine(Path.GetTempPath(), "ExpSuiteTests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(szDir)
         Dim szIni As String = Path.Combine(szDir, "ExpSuite.ini")
-        File.WriteAllLines(szIni, {"PreStimBreak=10", "PreStimVisu=10", "InterStimBreak=10", "PostStimVisu=10", "Trapezoid Length=40", "Ramp On Duration=10", "Ramp Off Duration=10"}.Concat(szIniLines))
+        File.WriteAllLines(szIni, {"PreStimBreak=10", "PreStimVisu=10", "InterStimBreak=10", "PostStimVisu=10",
+                                   "Trapezoid Length=40", "Ramp On Duration=10", "Ramp Off Duration=10"}.Concat(szLines))
+        Return szIni
+    End Function
+
+    ''' <summary>The start sequence of the program (Sub Main without the message loop).</summary>
+    Public Sub StartProgram(ByVal szIni As String)
         ExpSuite.gblnCancel = False
+        ExpSuite.HUI.glModeEnabled = 0
+        ExpSuite.Output.Disconnect()
         ExpSuite.Events.OnLoad()
         ExpSuite.INISettings.Load(szIni)
         ExpSuite.frmSettings.ApplySettings()
-        Return szDir
+    End Sub
+
+    ''' <summary>Starts the program with the lines, creates the item list and connects the output.</summary>
+    Public Sub StartConnected(ParamArray szLines() As String)
+        StartProgram(NewIni(szLines))
+        Assert.Equal(0, ExpSuite.Events.OnCreateItemList())
+        ExpSuite.Events.OnConnect()
+        Assert.Equal("", ExpSuite.Output.Connect())
+    End Sub
+
+    Public Function MainWindow() As ExpSuite.frmMain
+        Return ExpSuite.My.MyProject.Forms.frmMain
     End Function
 
     ''' <summary>Runs the job while closing every message box it shows; returns their texts.</summary>
     Public Function CloseMessageBoxes(ByVal job As Action) As List(Of String)
         Dim szTexts As New List(Of String)
-        Dim tmr As New Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 For Each frm As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                                     Dim fld As FieldInfo = frm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                                     If fld Is Nothing Then Continue For
-                                     szTexts.Add(fld.GetValue(frm))
-                                     frm.Close()
-                                 Next
-                             End Sub
-        tmr.Start()
-        Try
+        Using tmr As New Timer With {.Interval = 50}
+            AddHandler tmr.Tick, Sub()
+                                     For Each frm As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                                         Dim fld As FieldInfo = frm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                                         If fld Is Nothing Then Continue For
+                                         szTexts.Add(fld.GetValue(frm))
+                                         frm.Close()
+                                     Next
+                                 End Sub
+            tmr.Start()
             job()
-        Finally
-            tmr.Stop()
-        End Try
+        End Using
         Return szTexts
     End Function
+
+    ''' <summary>Runs the job while a timer acts every 20 ms (the subject, or the experimenter).</summary>
+    Public Sub WithTimer(ByVal tick As Action, ByVal job As Action)
+        Using tmr As New Timer With {.Interval = 20}
+            AddHandler tmr.Tick, Sub() tick()
+            tmr.Start()
+            job()
+        End Using
+    End Sub
 
 End Module
