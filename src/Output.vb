@@ -11,10 +11,15 @@ Module Output
         If Len(szError) Then Return szError
         If gblnConnectLeft Or gblnConnectRight Then mDevice = New StimulationDevice
         gblnOutputStable = True
-        frmMain.SetOutputStatus(0, If(gblnConnectLeft, 1, 0))
-        frmMain.SetOutputStatus(1, If(gblnConnectRight, 1, 0))
+        ShowConnected()
         Return ""
     End Function
+
+    ''' <summary>Shows each channel as connected when it is asked for.</summary>
+    Private Sub ShowConnected()
+        frmMain.SetOutputStatus(0, If(gblnConnectLeft, 1, 0))
+        frmMain.SetOutputStatus(1, If(gblnConnectRight, 1, 0))
+    End Sub
 
     Public Sub Disconnect()
         mDevice = Nothing
@@ -47,8 +52,7 @@ Module Output
             Application.DoEvents()
             Threading.Thread.Sleep(1)
         Loop
-        frmMain.SetOutputStatus(0, If(gblnConnectLeft, 1, 0))
-        frmMain.SetOutputStatus(1, If(gblnConnectRight, 1, 0))
+        ShowConnected()
         Return ""
     End Function
 

@@ -87,9 +87,7 @@ Public Class frmExp
 
     Public Sub ShowBlankScreen(ByVal blnOnTop As Boolean)
         TopMost = blnOnTop
-        For Each ctl As Control In {lblRequest, pnlMarks, pnlButtons, lblFeedback, cmdStart}
-            ctl.Visible = False
-        Next
+        SetScreenVisible(False)
     End Sub
 
     ''' <summary>Shows the request, the buttons and Start (256) with an optional message.</summary>
@@ -111,14 +109,18 @@ Public Class frmExp
 
     ''' <summary>Shows a feedback text and Next (257).</summary>
     Public Sub ShowNextScreen(ByVal szText As String, ByVal colText As Color)
-        For Each ctl As Control In {lblRequest, pnlMarks, pnlButtons, lblFeedback, cmdStart}
-            ctl.Visible = True
-        Next
+        SetScreenVisible(True)
         lblFeedback.Text = szText
         lblFeedback.ForeColor = colText
         cmdStart.Text = "Weiter"
         mlStartCode = 257
         cmdStart.Focus()
+    End Sub
+
+    Private Sub SetScreenVisible(ByVal blnVisible As Boolean)
+        For Each ctl As Control In {lblRequest, pnlMarks, pnlButtons, lblFeedback, cmdStart}
+            ctl.Visible = blnVisible
+        Next
     End Sub
 
     Public Sub EnableResponse(Optional ByVal blnReserved As Boolean = False)
