@@ -23,10 +23,10 @@ Public Class frmMain
         mnuExp.DropDownItems.Add("Connect", Nothing, AddressOf mnuConnect_Click)
         mnuExp.DropDownItems.Add("Disconnect", Nothing, AddressOf mnuDisconnect_Click)
         mnuExp.DropDownItems.Add("Show Experiment Screen", Nothing, AddressOf mnuExpShow_Click)
-        mnuExp.DropDownItems.Add("Stimulate Selected", Nothing, AddressOf mnuStimulateSelected_Click)
-        mnuExp.DropDownItems.Add("Create All Stimuli", Nothing, AddressOf mnuCreateAllStimuli_Click)
-        mnuExp.DropDownItems.Add("Stimulate All", Nothing, AddressOf mnuStimulateAll_Click)
-        mnuExp.DropDownItems.Add("Start Experiment", Nothing, AddressOf mnuStartExperiment_Click)
+        mnuExp.DropDownItems.Add("Stimulate Selected", Nothing, AfterMenu(AddressOf mnuStimulateSelected_Click))
+        mnuExp.DropDownItems.Add("Create All Stimuli", Nothing, AfterMenu(AddressOf mnuCreateAllStimuli_Click))
+        mnuExp.DropDownItems.Add("Stimulate All", Nothing, AfterMenu(AddressOf mnuStimulateAll_Click))
+        mnuExp.DropDownItems.Add("Start Experiment", Nothing, AfterMenu(AddressOf mnuStartExperiment_Click))
         mnuExp.DropDownItems.Add("Stop", Nothing, Sub() gblnCancel = True)
         Dim mnuFile As New ToolStripMenuItem("File")
         mnuFile.DropDownItems.Add("Settings...", Nothing, AddressOf mnuSettings_Click)
@@ -65,6 +65,12 @@ Public Class frmMain
     Public Sub SetOutputStatus(ByVal lChannel As Integer, ByVal lState As Integer)
         lblOutput(lChannel).Text = If(lChannel = 0, "Left: ", "Right: ") & mszOutputStates(lState)
     End Sub
+
+    ''' <summary>Runs a job's handler once the menu has closed, so that the menus (Stop) and the first
+    ''' click elsewhere work while the job loops with DoEvents.</summary>
+    Private Function AfterMenu(ByVal handler As EventHandler) As EventHandler
+        Return Sub(sender, e) BeginInvoke(handler, sender, e)
+    End Function
 
     Private Sub ShowError(ByVal szError As String)
         If Len(szError) Then MsgBox(szError, MsgBoxStyle.Critical)

@@ -59,6 +59,18 @@ Public Class StimulationTests
     End Sub
 
     <Fact>
+    Public Sub AJobFromTheMenuStartsOnlyOnceTheMenuHasClosed()
+        StartConnected("(Upper) Pulse Period=500", "Upper SIPI Phase=0", "MD=0.5", "Upper Period=8500")
+        MainWindow().Show()
+        MainWindow().lstStatus.Items.Clear()
+        Dim mnuExp As ToolStripMenuItem = MainWindow().MainMenuStrip.Items(1)
+        mnuExp.DropDownItems.Cast(Of ToolStripItem).Single(Function(m) m.Text = "Stimulate All").PerformClick()
+        Assert.Empty(StatusLines())
+        Application.DoEvents()
+        Assert.Equal("All items stimulated.", StatusLines().Last())
+    End Sub
+
+    <Fact>
     Public Sub StimuliFollowTheItemsColumns()
         ' Type 1: the target (Lower columns) has a pulse every 400 us, the reference every 500 us.
         StartProgram(NewIni("ExpType=1", "(Upper) Pulse Period=500", "Lower Pulse Period=400", "SIPI Width=0;6", "Upper SIPI Phase=0;90", "Lower SIPI Phase=90;90",
