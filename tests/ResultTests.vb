@@ -1,3 +1,4 @@
+<Collection("Program")>
 Public Class ResultTests
 
     Private ReadOnly lst As ExpSuite.clsItemList = ExpSuite.ItemList

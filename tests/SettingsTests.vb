@@ -1,3 +1,4 @@
+<Collection("Program")>
 Public Class SettingsTests
 
     Private Function OpenDialog() As ExpSuite.frmSettings

@@ -4,6 +4,26 @@ Imports System.Reflection
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+''' <summary>The collection of all test classes: its fixture disposes the windows at the end of the run.</summary>
+<CollectionDefinition("Program")>
+Public Class ProgramCollection
+    Implements ICollectionFixture(Of OpenWindows)
+End Class
+
+''' <summary>Disposes the windows that are still open, and the main and subject's windows, while the
+''' display is still there; Mono's finalizers would fail on them once its X11 driver is gone.</summary>
+Public Class OpenWindows
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each frm As Form In Application.OpenForms.Cast(Of Form).ToArray()
+            frm.Dispose()
+        Next
+        ExpSuite.My.MyProject.Forms.frmMain = Nothing
+        ExpSuite.My.MyProject.Forms.frmExp = Nothing
+    End Sub
+End Class
+
 Module TestSupport
 
     ''' <summary>Writes an INI file with short stimuli and trials plus the given lines, in a fresh folder.</summary>
