@@ -423,6 +423,13 @@ Module Events
                     GoTo Out
                 End If
 
+                ' The amplitudes are read at the MD index, so each amplitude list needs a value
+                ' for every modulation depth.
+                If UBound(gUpperAmpL) < UBound(gMD) Or UBound(gUpperAmpR) < UBound(gMD) Then
+                    szError = "Each amplitude list needs one value per Modulation Depth" & vbCrLf
+                    GoTo Out
+                End If
+
 
                 ' This validates the rows still in the list from before. The list is cleared and
                 ' rebuilt further down.
@@ -607,6 +614,13 @@ Module Events
                     GoTo Out
                 End If
 
+                ' The amplitudes are read at the MD index, so each amplitude list needs a value
+                ' for every modulation depth.
+                If UBound(gUpperAmpL) < UBound(gMD) Or UBound(gUpperAmpR) < UBound(gMD) Then
+                    szError = "Each amplitude list needs one value per Modulation Depth" & vbCrLf
+                    GoTo Out
+                End If
+
 
                 For i1 = 0 To myItemList.ItemCount - 1
                     szError = CheckItemListFlags(i1)
@@ -775,6 +789,14 @@ Module Events
                 End If
 
                 If Len(szError) Then
+                    GoTo Out
+                End If
+
+                ' The amplitudes are read at the MD index, so each amplitude list needs a value
+                ' for every modulation depth.
+                If UBound(gUpperAmpL) < UBound(gMD) Or UBound(gUpperAmpR) < UBound(gMD) Or _
+                    UBound(gLowerAmpL) < UBound(gMD) Or UBound(gLowerAmpR) < UBound(gMD) Then
+                    szError = "Each amplitude list needs one value per Modulation Depth" & vbCrLf
                     GoTo Out
                 End If
 

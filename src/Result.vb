@@ -98,10 +98,9 @@ Friend Module Result
 
                         bSamePitch = 0
                         If ItemsCnt > 0 Then
-                            ' Scans the whole array, not just the first ItemsCnt entries. On a
-                            ' match, Exit For leaves j pointing at that group, and the summing
-                            ' branch below relies on it.
-                            For j = 0 To UBound(ItemsArr)
+                            ' Scans the ItemsCnt groups stored so far. On a match, Exit For leaves j
+                            ' pointing at that group, and the summing branch below relies on it.
+                            For j = 0 To ItemsCnt - 1
                                 With ItemsArr(j)
                                     ' A group is the exact match of every stimulus field, compared
                                     ' with =. Values parsed by Val from "1" and "1.0" are equal,
@@ -231,7 +230,7 @@ Friend Module Result
 
                         bSamePitch = 0
                         If ItemsCnt > 0 Then
-                            For j = 0 To UBound(ItemsArr)
+                            For j = 0 To ItemsCnt - 1
                                 With ItemsArr(j)
                                     ' Same exact-match grouping as type 0, plus the lower pulse
                                     ' period and the lower SIPI factor.
@@ -421,7 +420,7 @@ Friend Module Result
 
                         bSamePitch = 0
                         If ItemsCnt > 0 Then
-                            For j = 0 To UBound(ItemsArr)
+                            For j = 0 To ItemsCnt - 1
                                 With ItemsArr(j)
                                     If .sBasePP = myItem.sBasePP And .lSipiWidth = myItem.lSipiWidth And
                                        .lBaseSipiPhase = myItem.lBaseSipiPhase And .lTargetSipiPhase = myItem.lTargetSipiPhase And
@@ -622,7 +621,7 @@ Friend Module Result
 
                         bSamePitch = 0
                         If ItemsCnt > 0 Then
-                            For j = 0 To UBound(ItemsArr)
+                            For j = 0 To ItemsCnt - 1
                                 With ItemsArr(j)
                                     If .sBasePP = myItem.sBasePP And .sTargetPP = myItem.sTargetPP And
                                        .lSipiWidth = myItem.lSipiWidth And .lBaseSipiPhase = myItem.lBaseSipiPhase And

@@ -35,6 +35,7 @@ Public Class ItemListTests
     Public Sub CreateItemListRefusesMissingValuesAndLevelsOutsideTheElectrodesRange()
         Dim r As Integer
         For Each c As String() In {({"MD=", "No Modulation Depth specified"}),
+                                   ({"(Upper) Amplitude Left=64", "Each amplitude list needs one value per Modulation Depth"}),
                                    ({"StimOutput=genElectricalRIB2|THRL=10|MCLL=50|THRR=10|MCLR=80", "Amplitude Left (=64) must not exceed MCL (=50)."}),
                                    ({"StimOutput=genElectricalNIC|THRL=70|MCLL=90|THRR=10|MCLR=80", "Amplitude Left (=64) must be at least at THR (=70)."}),
                                    ({"StimOutput=genElectricalNIC|ElectrodeL=0|THRL=10|MCLL=80", "No Electrodes/Acoust. Channel specified"}),
