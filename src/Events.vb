@@ -17,8 +17,8 @@ Module Events
         gszExpResponseNames(0) = "Tiefer;Höher"
         gszExpRequestText(0) = "War der zweite Ton TIEFER oder HÖHER?"
 
-        ' In this part, type 1 differs from type 0 only by name. Its item list is built
-        ' differently in OnCreateItemList.
+        ' Type 1 differs from type 0 here only by name. Its item list is built differently in
+        ' OnCreateItemList.
         gszExpTypeNames(1) = "Pitch Discrimination, Short IPI, Extended Setup"
         glExpAFC(1) = 2
         glExpIFC(1) = 2
@@ -26,8 +26,8 @@ Module Events
         gszExpResponseNames(1) = "Tiefer;Höher"
         gszExpRequestText(1) = "War der zweite Ton TIEFER oder HÖHER?"
 
-        ' In this part, type 2 differs from type 0 only by name. Its item list additionally
-        ' carries lower amplitudes.
+        ' Type 2 differs from type 0 here only by name. Its item list additionally carries lower
+        ' amplitudes.
         gszExpTypeNames(2) = "Pitch Discrimination, Short IPI, Pitch Ranking"
         glExpAFC(2) = 2
         glExpIFC(2) = 2
