@@ -347,9 +347,9 @@ Module Events
         ReDim constButtonIndex(glExpAFC(lType) - 1)
         Select Case lType
             Case 0, 1, 2
-                constButtonIndex(0) = 98
-                constButtonIndex(1) = 104
-                frmExp.SetResponseKeys(constButtonIndex, 107, 107)
+                constButtonIndex(0) = Keys.NumPad2
+                constButtonIndex(1) = Keys.NumPad8
+                frmExp.SetResponseKeys(constButtonIndex, Keys.Add, Keys.Add)
         End Select
 
         frmExp.SetRequestText(gszExpRequestText(lType), Color.Empty)
