@@ -964,10 +964,9 @@ Out:
         ' 'lTO' returns the required timeout in millisecs for the stimulation.
         Dim szError As String
         Dim lDelay As Long
-        Dim lLen As Integer
         Dim lOrder As Integer
-        Dim sz1 As String = ""
-        Dim sz2 As String = ""
+        Dim szRefL As String = ""
+        Dim szRefR As String = ""
 
         szError = ""
 
@@ -991,7 +990,7 @@ Out:
         End Select
 
         ' Now create the stimulation files
-        szError = CreateStimSequence(lRow, szLeft, szRight, sz1, sz2, -1, -200, -200)
+        szError = CreateStimSequence(lRow, szLeft, szRight, szRefL, szRefR, -1, -200, -200)
 
         If Len(szError) Then
             GoTo Out
@@ -1001,15 +1000,15 @@ Out:
         ' Determine the timeout for the stimulation
         Select Case glExpType
             Case 0, 1, 2
-                lLen = glTrapLength
                 ' The timeout in ms comes from the trapezoid settings. Example: length 600 ms,
                 ' interval 80 ms and 3 trapezoids give 600 + 80*2 = 760 ms. The *1000 and /1000
                 ' add glOffsetL divided by 1000. Assigning the result to an Integer rounds it.
-                lTO = ((lLen + gsTrapInterval * (glTrapNumber - 1)) * 1000 + glOffsetL) / 1000
+                lTO = ((glTrapLength + gsTrapInterval * (glTrapNumber - 1)) * 1000 + glOffsetL) / 1000
         End Select
 
-        ' Order 0 plays the target files (szLeft/szRight) first and the reference files (sz1/sz2)
-        ' second. Order 1 swaps them. The second load further down must always use the other pair.
+        ' Order 0 plays the target files (szLeft/szRight) first and the reference files
+        ' (szRefL/szRefR) second. Order 1 swaps them. The second load further down must always use
+        ' the other pair.
         If lOrder = 0 Then
             ' Load target stimulus first
             szError = Output.LoadStimulationFile(szLeft, szRight, 0, 0)
@@ -1018,9 +1017,9 @@ Out:
 
         Else
             ' Load reference stimulus first
-            szError = Output.LoadStimulationFile(sz1, sz2, 0, 0)
-            frmMain.SetStatus("Lref: " & sz1)
-            frmMain.SetStatus("Rref: " & sz2)
+            szError = Output.LoadStimulationFile(szRefL, szRefR, 0, 0)
+            frmMain.SetStatus("Lref: " & szRefL)
+            frmMain.SetStatus("Rref: " & szRefR)
 
         End If
 
@@ -1076,9 +1075,9 @@ Out:
             frmMain.SetStatus("Rtar: " & szRight)
 
         Else
-            szError = Output.LoadStimulationFile(sz1, sz2, 0, 0)
-            frmMain.SetStatus("Lref: " & sz1)
-            frmMain.SetStatus("Rref: " & sz2)
+            szError = Output.LoadStimulationFile(szRefL, szRefR, 0, 0)
+            frmMain.SetStatus("Lref: " & szRefL)
+            frmMain.SetStatus("Rref: " & szRefR)
 
         End If
 
@@ -1127,10 +1126,10 @@ Out:
         ' Create all stimuli before starting the experiment
         Dim i As Integer
         Dim szError As String = ""
-        Dim sz1 As String = ""
-        Dim sz2 As String = ""
-        Dim sze1 As String = ""
-        Dim sze2 As String = ""
+        Dim szTarL As String = ""
+        Dim szTarR As String = ""
+        Dim szRefL As String = ""
+        Dim szRefR As String = ""
         szError = ""
         Dim myItemList As clsItemList
         myItemList = ItemList()
@@ -1149,7 +1148,7 @@ Out:
             myItemList.ItemIndex = i
 
             ' Create the stimulation files of the item
-            szError = CreateStimSequence(i, sz1, sz2, sze1, sze2, -1, -200, -200)
+            szError = CreateStimSequence(i, szTarL, szTarR, szRefL, szRefR, -1, -200, -200)
 
             If Len(szError) > 0 Then
                 GoTo Out
@@ -1181,8 +1180,8 @@ Out:
         Dim i As Integer
         Dim iTO As Integer
         Dim szError As String
-        Dim sz1 As String = ""
-        Dim sz2 As String = ""
+        Dim szTarL As String = ""
+        Dim szTarR As String = ""
         Dim myItemList As clsItemList
         myItemList = ItemList()
 
@@ -1190,7 +1189,7 @@ Out:
             myItemList.ItemIndex = i
 
             ' Create and stimulate the item
-            szError = OnStimulateSelected(i, iTO, sz1, sz2)
+            szError = OnStimulateSelected(i, iTO, szTarL, szTarR)
             ' OnStimulateSelected also returns an empty string on a cancel. The item then just
             ' ends, and the gblnCancel check below stops the loop.
             If Len(szError) > 0 Then
@@ -1218,14 +1217,13 @@ Out:
         ' STARTS the experiment at the currently displayed item.
         ' For each item: wait until the subject starts the trial, present both stimulus parts
         ' in the order given by the item list, then record the response and whether it was correct.
-        Dim iTO, iOrder, iResponse, iActualResponse As Integer
+        Dim iTO, iOrder, iResponse, iModeEnabled As Integer
         Dim lDelay As Long
-        Dim lLen As Integer
         Dim szError As String = ""
-        Dim sz1 As String = ""
-        Dim sz2 As String = ""
-        Dim sze1 As String = ""
-        Dim sze2 As String = ""
+        Dim szRefL As String = ""
+        Dim szRefR As String = ""
+        Dim szTarL As String = ""
+        Dim szTarR As String = ""
         Dim blnStarted As Boolean
         szError = ""
 
@@ -1312,11 +1310,11 @@ Out:
                 End If
 
                 ' The gamepad mode must be disabled before the first trial
-                iActualResponse = HUI.IsModeEnabled(szError)
+                iModeEnabled = HUI.IsModeEnabled(szError)
                 ' The loop repeats only when IsModeEnabled returns 1. In that case it plays the
                 ' error sound and asks the subject to disable gamepad mode and press Start again.
                 ' Any other return value lets the trial start.
-                If iActualResponse <> 1 Then
+                If iModeEnabled <> 1 Then
                     Exit Do
                 End If
                 PlayWaveOnError()
@@ -1331,25 +1329,21 @@ Out:
 
             iOrder = CInt(Val(lItemList.Item(lItemList.ItemIndex, "ORDER")))
 
-            lLen = glTrapLength
-
             ' Create the stimulation files of the item
-            szError = CreateStimSequence(lItemList.ItemIndex, sze1, sze2, sz1, sz2, -1, -200, -200)
+            szError = CreateStimSequence(lItemList.ItemIndex, szTarL, szTarR, szRefL, szRefR, -1, -200, -200)
 
             If Len(szError) Then
                 GoTo Out
             End If
 
-            iTO = ((lLen + gsTrapInterval * (glTrapNumber - 1)) * 1000 + glOffsetL) / 1000
+            iTO = ((glTrapLength + gsTrapInterval * (glTrapNumber - 1)) * 1000 + glOffsetL) / 1000
 
             ' Load the first stimulus
             If iOrder = 0 Then
-                ' Here CreateStimSequence returned the target files in sze1/sze2 and the reference
-                ' files in sz1/sz2. Order 0 loads sze1/sze2 first, and the second load uses the
-                ' opposite pair.
-                szError = Output.LoadStimulationFile(sze1, sze2, 0, 0)
+                ' Order 0 loads the target files first, and the second load uses the opposite pair.
+                szError = Output.LoadStimulationFile(szTarL, szTarR, 0, 0)
             Else
-                szError = Output.LoadStimulationFile(sz1, sz2, 0, 0)
+                szError = Output.LoadStimulationFile(szRefL, szRefR, 0, 0)
             End If
 
             If Len(szError) Then
@@ -1398,9 +1392,9 @@ Out:
 
             ' Load the second stimulus
             If iOrder = 1 Then
-                szError = Output.LoadStimulationFile(sze1, sze2, 0, 0)
+                szError = Output.LoadStimulationFile(szTarL, szTarR, 0, 0)
             Else
-                szError = Output.LoadStimulationFile(sz1, sz2, 0, 0)
+                szError = Output.LoadStimulationFile(szRefL, szRefR, 0, 0)
             End If
 
             If Len(szError) Then
