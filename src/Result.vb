@@ -54,7 +54,7 @@ Friend Module Result
     ''' </summary>
     Private Sub ShowCorrectPercentagePitchSIPI()
         Dim myItem As Item
-        Dim i, j, k As Integer
+        Dim i, j As Integer
         'UPGRADE_NOTE: Object frmResult may not be destroyed until it is garbage collected. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6E35BFF6-CD74-4B09-9689-3E1A43DF8969"'
         Dim frm As New frmResult
         'UPGRADE_NOTE: clsItemList was upgraded to ExpSuite.clsItemList. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="A9E4979A-37FA-4718-9994-97DD76ED70A7"'
@@ -350,7 +350,7 @@ Friend Module Result
     ''' </summary>
     Private Sub ShowdPrimeScoresPitchSIPI()
         Dim myItem As Item
-        Dim i, j, k As Integer
+        Dim i, j As Integer
         'UPGRADE_NOTE: Object frmResult may not be destroyed until it is garbage collected. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6E35BFF6-CD74-4B09-9689-3E1A43DF8969"'
         Dim frm As New frmResult
         'UPGRADE_NOTE: clsItemList was upgraded to ExpSuite.clsItemList. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="A9E4979A-37FA-4718-9994-97DD76ED70A7"'
@@ -360,8 +360,8 @@ Friend Module Result
         Dim bSamePitch As Integer
         Dim answer As Integer
         Dim responseMatlab As String
-        Dim Value As Integer
-        Dim xSum As Integer = 0
+        Dim response As Integer
+        Dim dPrimeErrorSum As Integer = 0
         ' Both start as 1×1 arrays, and only element (0,0) of each is ever read.
         Dim dPrime(,) As Double = New Double(0, 0) {}
         Dim dPrimeError(,) As Double = New Double(0, 0) {}
@@ -399,12 +399,12 @@ Friend Module Result
                         ' plus upward. A trial with a RESPONSE but an empty CORRECT still counts,
                         ' with Val("") = 0.
                         myItem.lCorrect = Val(Lst.Item(i, "CORRECT"))
-                        Value = Val(Lst.Item(i, "RESPONSE"))
+                        response = Val(Lst.Item(i, "RESPONSE"))
 
                         ' Credit goes to the direction given by ORDER. Answer 0 fills lCorrect1
                         ' (downward) and answer 1 fills lCorrect2 (upward). A response that
                         ' differs from ORDER adds to neither.
-                        If Value = answer Then
+                        If response = answer Then
                             If answer = 0 Then
                                 myItem.lCorrect1 = 1
                                 myItem.lCorrect2 = 0
@@ -569,14 +569,14 @@ Friend Module Result
                             STIM.MatlabGetRealMatrix2("err", dPrimeError)
                             ' err is rounded to an integer and summed over all rows. Any non-zero
                             ' total raises one notice after the loop rather than one per row.
-                            xSum = xSum + CInt(dPrimeError(0, 0))
+                            dPrimeErrorSum = dPrimeErrorSum + CInt(dPrimeError(0, 0))
                             .Item(i, "d Prime Score") = TStr(Round(dPrime(0, 0), 3))
                         End If
                     Next
                 End With
 
                 ' A single notice for all rows whose err value was non-zero.
-                If Not xSum = 0 Then MsgBox("Results contain 100% values. These values are set to 99%.", MsgBoxStyle.Information)
+                If Not dPrimeErrorSum = 0 Then MsgBox("Results contain 100% values. These values are set to 99%.", MsgBoxStyle.Information)
 
             Case 1, 2
 
@@ -603,9 +603,9 @@ Friend Module Result
                     answer = Val(Lst.Item(i, "ORDER"))
                     If Not (Lst.Item(i, "RESPONSE") = "") Then
                         myItem.lCorrect = Val(Lst.Item(i, "CORRECT"))
-                        Value = Val(Lst.Item(i, "RESPONSE"))
+                        response = Val(Lst.Item(i, "RESPONSE"))
 
-                        If Value = answer Then
+                        If response = answer Then
                             If answer = 0 Then
                                 myItem.lCorrect1 = 1
                                 myItem.lCorrect2 = 0
@@ -771,12 +771,12 @@ Friend Module Result
                             STIM.MatlabGetRealMatrix2("err", dPrimeError)
                             ' Adds up err across rows so that only one notice is shown after the
                             ' loop.
-                            xSum = xSum + CInt(dPrimeError(0, 0))
+                            dPrimeErrorSum = dPrimeErrorSum + CInt(dPrimeError(0, 0))
                             .Item(i, "d Prime Score") = TStr(Round(dPrime(0, 0), 3))
                         End If
                     Next
                 End With
-                If Not xSum = 0 Then MsgBox("Results contain 100% values. These values are set to 99%.", MsgBoxStyle.Information)
+                If Not dPrimeErrorSum = 0 Then MsgBox("Results contain 100% values. These values are set to 99%.", MsgBoxStyle.Information)
 
         End Select
 
