@@ -796,12 +796,11 @@ SummaryError:
     ''' swapped whenever j sorts lower, so after pass i, position i holds the lowest remaining
     ''' entry. Keys are compared in order: pulse period, SIPI width, MD, upper phase, lower phase,
     ''' upper period, lower period, factor. A later key only decides when all earlier keys are
-    ''' equal. The function returns no value, and callers ignore it.
+    ''' equal.
     ''' </summary>
-    Private Function SortArray(ByRef ItemArr() As Item)
-        ' Single-element array used only as the temporary slot for each swap. Item is a structure,
-        ' so the assignments copy the fields.
-        Dim Titem(0) As Item
+    Private Sub SortArray(ByRef ItemArr() As Item)
+        ' Temporary slot for each swap. Item is a structure, so the assignments copy the fields.
+        Dim Titem As Item
         Dim i, j As Integer
 
         ' Type 0 has its own ordering; types 1 and 2 share one.
@@ -818,57 +817,57 @@ SummaryError:
                                             If ItemArr(i).sBasePeriod = ItemArr(j).sBasePeriod Then
                                                 If ItemArr(i).sTargetPeriod = ItemArr(j).sTargetPeriod Then
                                                     If ItemArr(i).sBaseSipiFactor > ItemArr(j).sBaseSipiFactor Then
-                                                        Titem(0) = ItemArr(i)
+                                                        Titem = ItemArr(i)
                                                         ItemArr(i) = ItemArr(j)
-                                                        ItemArr(j) = Titem(0)
+                                                        ItemArr(j) = Titem
                                                     End If
                                                 Else
                                                     If ItemArr(i).sTargetPeriod > ItemArr(j).sTargetPeriod Then
-                                                        Titem(0) = ItemArr(i)
+                                                        Titem = ItemArr(i)
                                                         ItemArr(i) = ItemArr(j)
-                                                        ItemArr(j) = Titem(0)
+                                                        ItemArr(j) = Titem
                                                     End If
                                                 End If
                                             Else
                                                 If ItemArr(i).sBasePeriod > ItemArr(j).sBasePeriod Then
-                                                    Titem(0) = ItemArr(i)
+                                                    Titem = ItemArr(i)
                                                     ItemArr(i) = ItemArr(j)
-                                                    ItemArr(j) = Titem(0)
+                                                    ItemArr(j) = Titem
                                                 End If
                                             End If
                                         Else
                                             If ItemArr(i).lTargetSipiPhase > ItemArr(j).lTargetSipiPhase Then
-                                                Titem(0) = ItemArr(i)
+                                                Titem = ItemArr(i)
                                                 ItemArr(i) = ItemArr(j)
-                                                ItemArr(j) = Titem(0)
+                                                ItemArr(j) = Titem
                                             End If
                                         End If
                                     Else
                                         If ItemArr(i).lBaseSipiPhase > ItemArr(j).lBaseSipiPhase Then
-                                            Titem(0) = ItemArr(i)
+                                            Titem = ItemArr(i)
                                             ItemArr(i) = ItemArr(j)
-                                            ItemArr(j) = Titem(0)
+                                            ItemArr(j) = Titem
                                         End If
                                     End If
                                 Else
                                     If ItemArr(i).lMD > ItemArr(j).lMD Then
-                                        Titem(0) = ItemArr(i)
+                                        Titem = ItemArr(i)
                                         ItemArr(i) = ItemArr(j)
-                                        ItemArr(j) = Titem(0)
+                                        ItemArr(j) = Titem
                                     End If
                                 End If
                             Else
                                 If ItemArr(i).lSipiWidth > ItemArr(j).lSipiWidth Then
-                                    Titem(0) = ItemArr(i)
+                                    Titem = ItemArr(i)
                                     ItemArr(i) = ItemArr(j)
-                                    ItemArr(j) = Titem(0)
+                                    ItemArr(j) = Titem
                                 End If
                             End If
                         Else
                             If ItemArr(i).sBasePP > ItemArr(j).sBasePP Then
-                                Titem(0) = ItemArr(i)
+                                Titem = ItemArr(i)
                                 ItemArr(i) = ItemArr(j)
-                                ItemArr(j) = Titem(0)
+                                ItemArr(j) = Titem
                             End If
                         End If
                     Next j
@@ -892,76 +891,76 @@ SummaryError:
                                                         ' tests, the upper factor has the final say on the
                                                         ' order of i and j.
                                                         If ItemArr(i).sTargetSipiFactor > ItemArr(j).sTargetSipiFactor Then
-                                                            Titem(0) = ItemArr(i)
+                                                            Titem = ItemArr(i)
                                                             ItemArr(i) = ItemArr(j)
-                                                            ItemArr(j) = Titem(0)
+                                                            ItemArr(j) = Titem
                                                         End If
                                                         If ItemArr(i).sBaseSipiFactor > ItemArr(j).sBaseSipiFactor Then
-                                                            Titem(0) = ItemArr(i)
+                                                            Titem = ItemArr(i)
                                                             ItemArr(i) = ItemArr(j)
-                                                            ItemArr(j) = Titem(0)
+                                                            ItemArr(j) = Titem
                                                         End If
                                                     Else
                                                         If ItemArr(i).sTargetPeriod > ItemArr(j).sTargetPeriod Then
-                                                            Titem(0) = ItemArr(i)
+                                                            Titem = ItemArr(i)
                                                             ItemArr(i) = ItemArr(j)
-                                                            ItemArr(j) = Titem(0)
+                                                            ItemArr(j) = Titem
                                                         End If
                                                     End If
                                                 Else
                                                     If ItemArr(i).sBasePeriod > ItemArr(j).sBasePeriod Then
-                                                        Titem(0) = ItemArr(i)
+                                                        Titem = ItemArr(i)
                                                         ItemArr(i) = ItemArr(j)
-                                                        ItemArr(j) = Titem(0)
+                                                        ItemArr(j) = Titem
                                                     End If
                                                 End If
                                             Else
                                                 If ItemArr(i).lTargetSipiPhase > ItemArr(j).lTargetSipiPhase Then
-                                                    Titem(0) = ItemArr(i)
+                                                    Titem = ItemArr(i)
                                                     ItemArr(i) = ItemArr(j)
-                                                    ItemArr(j) = Titem(0)
+                                                    ItemArr(j) = Titem
                                                 End If
                                             End If
                                         Else
                                             If ItemArr(i).lBaseSipiPhase > ItemArr(j).lBaseSipiPhase Then
-                                                Titem(0) = ItemArr(i)
+                                                Titem = ItemArr(i)
                                                 ItemArr(i) = ItemArr(j)
-                                                ItemArr(j) = Titem(0)
+                                                ItemArr(j) = Titem
                                             End If
                                         End If
                                     Else
                                         If ItemArr(i).lMD > ItemArr(j).lMD Then
-                                            Titem(0) = ItemArr(i)
+                                            Titem = ItemArr(i)
                                             ItemArr(i) = ItemArr(j)
-                                            ItemArr(j) = Titem(0)
+                                            ItemArr(j) = Titem
                                         End If
                                     End If
                                 Else
                                     If ItemArr(i).lSipiWidth > ItemArr(j).lSipiWidth Then
-                                        Titem(0) = ItemArr(i)
+                                        Titem = ItemArr(i)
                                         ItemArr(i) = ItemArr(j)
-                                        ItemArr(j) = Titem(0)
+                                        ItemArr(j) = Titem
                                     End If
                                 End If
                             Else
                                 If ItemArr(i).sTargetPP > ItemArr(j).sTargetPP Then
-                                    Titem(0) = ItemArr(i)
+                                    Titem = ItemArr(i)
                                     ItemArr(i) = ItemArr(j)
-                                    ItemArr(j) = Titem(0)
+                                    ItemArr(j) = Titem
                                 End If
 
                             End If
                         Else
                             If ItemArr(i).sBasePP > ItemArr(j).sBasePP Then
-                                Titem(0) = ItemArr(i)
+                                Titem = ItemArr(i)
                                 ItemArr(i) = ItemArr(j)
-                                ItemArr(j) = Titem(0)
+                                ItemArr(j) = Titem
                             End If
                         End If
                     Next j
                 Next i
         End Select
-    End Function
+    End Sub
 
     ''' <summary>
     ''' One group of trials. The Base fields fill the "Upper" columns and the Target fields fill the
